@@ -1,6 +1,7 @@
 ' Each test runs the built BackupMonitor.exe under mono, as a user does, against Mono's own
 ' Application log kept as files in a fresh temporary folder.
 Public Class MainTests
+    Implements IDisposable
 
     Private ReadOnly logFolder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Private Const Searching As String = "Searching for backup errors in the Windows Application log..." & vbLf & vbLf
@@ -10,6 +11,10 @@ Public Class MainTests
         Directory.CreateDirectory(Path.Combine(logFolder, "Application"))
         ' Read by EventLog here and inherited by the program started below.
         Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & logFolder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(logFolder, True)
     End Sub
 
     ' Writes an event and returns its time and message as the program shows them.
