@@ -98,13 +98,16 @@ Module Main
                                 & ControlChars.NewLine & log.Message)
             End If
         Next
+        appLog.Close()
         Return logMessages
     End Function
 
     Private Function RecentEntry(ByVal eventEntry As EventLogEntry, ByVal maximumAge As Integer) As Boolean
         ' The cutoff is local midnight, not the current time. With 7 and a run at 15:00, events
-        ' from up to 7 days and 15 hours ago still count.
-        Return DateTime.Compare(eventEntry.TimeWritten, DateTime.Today.AddDays(-1 * maximumAge)) >= 0
+        ' from up to 7 days and 15 hours ago still count. An age reaching back past the earliest
+        ' date counts every event.
+        Return maximumAge > (DateTime.Today - DateTime.MinValue).Days OrElse _
+               DateTime.Compare(eventEntry.TimeWritten, DateTime.Today.AddDays(-1 * maximumAge)) >= 0
     End Function
 
 End Module

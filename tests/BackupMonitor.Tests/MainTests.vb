@@ -55,6 +55,7 @@ Public Class MainTests
         Dim today = Write("ntbackup", EventLogEntryType.Error, "Today.")
 
         Assert.Contains(tenDays, Run("30"))
+        Assert.Contains(tenDays, Run("1000000"))
         Assert.Equal(Searching & today & "Press any key to exit" & vbLf, Run("0"))
     End Sub
 
