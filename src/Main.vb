@@ -47,25 +47,25 @@ Module Main
     End Sub
 
     Private Sub SearchAndReport(ByVal maxAge As Integer)
-        Dim greaterThanOne As List(Of String)
+        Dim logMessages As List(Of String)
 
         Console.WriteLine("Searching for backup errors in the Windows Application log..." & ControlChars.NewLine)
 
         ' When nothing matches, the list is empty and the program ends without any pause.
-        greaterThanOne = FindLogEntries(maxAge)
+        logMessages = FindLogEntries(maxAge)
         'Only the message for the last event will not be followed by a prompt because
         'the last interaction with the user will be the "Press any key to exit."
         'Therefore, the index for iteration of the loop begins at zero and stops
         'before the end
-        If greaterThanOne.Count > 0 Then
+        If logMessages.Count > 0 Then
             ' With a single entry this loop runs zero times, so only the final message and exit
             ' prompt are shown.
-            For index As Integer = 0 To greaterThanOne.Count - 2
-                Console.WriteLine(greaterThanOne.Item(index))
+            For index As Integer = 0 To logMessages.Count - 2
+                Console.WriteLine(logMessages.Item(index))
                 Console.WriteLine("Press any key to continue..." & ControlChars.NewLine)
                 Console.ReadKey()
             Next
-            Console.WriteLine(greaterThanOne.Item(greaterThanOne.Count - 1))
+            Console.WriteLine(logMessages.Item(logMessages.Count - 1))
             Console.WriteLine("Press any key to exit")
             Console.ReadKey()
         End If
